@@ -373,7 +373,7 @@ Class clsGPIOPort
 
             Next
 
-            GPIOStateString = String.Join(Nothing, GPIOState)
+            GPIOStateString = String.Join("", GPIOState)
 
             Return GPIOStateString
 

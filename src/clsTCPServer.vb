@@ -20,6 +20,11 @@ Friend Class clsTCPServer
     ''' This is a VB Collection, so indexes run from 1. A new one is made on every Listen.
     ''' </summary>
     Private collClients As Collection
+    ''' <summary>
+    ''' Clients accepted, 1 to 9999 and round again. The count of clients connected could repeat
+    ''' within a second after a disconnect, and give two clients one ID.
+    ''' </summary>
+    Private intAccepted As Integer
 
     'these are to keep us from trying to send data to old clients which is expensive and causes a lock on the list
     Private SendLock As New ReaderWriterLock
@@ -118,15 +123,22 @@ Friend Class clsTCPServer
                 newBytLink = New clsTCPConnector
                 newBytLink.ReceivedDataCallback = AddressOf Me.ClientReceivedData
                 newBytLink.ClosedClientReport = AddressOf Me.ClientClosed
-                newBytLink.AcceptConnection(newClient)
                 newBytLink.strEOM = Me.PortInfo.PortEOM
 
                 ' The ID is the accept time as 14 digits, with hh on the 12-hour clock, followed
-                ' by the new client count. The third client gets 15 digits ending in 3.
+                ' by the count of accepted clients. The third client gets 15 digits ending in 3.
                 strID = Format(Now, "yyyyMMddhhmmss")
-                strID = strID & (collClients.Count + 1).ToString
+                intAccepted = intAccepted Mod 9999 + 1
+                strID = strID & intAccepted.ToString
                 newBytLink.SocketID = CLng(strID)
-                collClients.Add(newBytLink)
+                ' Every use of the list holds its lock: a VB Collection is not safe to change or
+                ' walk from two threads at once.
+                SyncLock collClients
+                    collClients.Add(newBytLink)
+                End SyncLock
+                ' The reader starts only once the client has its ID and is in the list, so what
+                ' it sends at once is answered.
+                newBytLink.AcceptConnection(newClient)
 
                 ' Init data goes to the new client before ClientConnected is raised.
                 If Me.PortInfo.PortInitData <> vbNullString Then
@@ -209,18 +221,20 @@ Friend Class clsTCPServer
 
 
             Dim Client As clsTCPConnector
-            If lngSubID > 0 Then
-                For Each Client In collClients
-                    If Client.SocketID = lngSubID Then
+            SyncLock collClients
+                If lngSubID > 0 Then
+                    For Each Client In collClients
+                        If Client.SocketID = lngSubID Then
+                            Client.SendData(strData)
+                            Exit For
+                        End If
+                    Next
+                Else
+                    For Each Client In collClients
                         Client.SendData(strData)
-                        Exit For
-                    End If
-                Next
-            Else
-                For Each Client In collClients
-                    Client.SendData(strData)
-                Next
-            End If
+                    Next
+                End If
+            End SyncLock
             SendLock.ReleaseWriterLock()
         Catch ex As Exception
             Throw New Exception("TCP Server SendData Error - " & Err.Description)
@@ -232,12 +246,15 @@ Friend Class clsTCPServer
         ' Returned when no client has the given ID.
         Dim strResult As String = "0.0.0.0:0"
 
-        For Each Client In collClients
-            If Client.SocketID = lngID Then
-                strResult = Client.GetRemoteAddress()
-                Exit For
-            End If
-        Next
+        SyncLock collClients
+            For Each Client In collClients
+                If Client.SocketID = lngID Then
+                    strResult = Client.GetRemoteAddress()
+                    Exit For
+                End If
+            Next
+        End SyncLock
         Return strResult
+
     End Function
 End Class
