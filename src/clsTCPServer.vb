@@ -255,6 +255,5 @@ Friend Class clsTCPServer
             Next
         End SyncLock
         Return strResult
-
     End Function
 End Class
