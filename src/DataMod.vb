@@ -100,9 +100,10 @@ Module DataMod
     Friend Sub WriteData()
         Try
             For Each StorePort As clsStorePort In StoreData.arrPortInfo
-                StorePort.GPIState = colPorts(StorePort.Num).GPI
-                StorePort.GPOState = colPorts(StorePort.Num).GPO
-                StorePort.Name = colPorts(StorePort.Num).PortName
+                Dim Port As clsGPIOPort = colPorts(StorePort.Num)
+                StorePort.GPIState = Port.GPI
+                StorePort.GPOState = Port.GPO
+                StorePort.Name = Port.PortName
             Next
             ' Made whole before the file is opened, so a failure leaves the old file as it was.
             Dim Stream As New IO.MemoryStream
@@ -187,8 +188,8 @@ Module DataMod
         End SyncLock
     End Sub
 
-
-    Private Sub TCPServer_PortStateChanged(ByVal strState As String, ByVal lngPortID As Long) Handles TCPServer.PortStateChanged
+    Private Sub TCPServer_PortStateChanged
+(ByVal strState As String, ByVal lngPortID As Long) Handles TCPServer.PortStateChanged
         AssertDebug(strState)
     End Sub
 
