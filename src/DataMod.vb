@@ -188,8 +188,7 @@ Module DataMod
         End SyncLock
     End Sub
 
-    Private Sub TCPServer_PortStateChanged
-(ByVal strState As String, ByVal lngPortID As Long) Handles TCPServer.PortStateChanged
+    Private Sub TCPServer_PortStateChanged(ByVal strState As String, ByVal lngPortID As Long) Handles TCPServer.PortStateChanged
         AssertDebug(strState)
     End Sub
 
