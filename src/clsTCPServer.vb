@@ -106,15 +106,22 @@ Friend Class clsTCPServer
         Dim strID As String
 
 
-        ' A port below 1 falls back to 8000.
-        If CInt(Me.PortInfo.PortSettings) < 1 Then
-            WinsockListen = New TcpListener(IPAddress.Any, 8000)
+        Try
+            ' A port below 1 falls back to 8000.
+            If CInt(Me.PortInfo.PortSettings) < 1 Then
+                WinsockListen = New TcpListener(IPAddress.Any, 8000)
 
-        Else
-            WinsockListen = New TcpListener(IPAddress.Any, CInt(Me.PortInfo.PortSettings))
-        End If
+            Else
+                WinsockListen = New TcpListener(IPAddress.Any, CInt(Me.PortInfo.PortSettings))
+            End If
 
-        WinsockListen.Start()
+            WinsockListen.Start()
+        Catch ex As Exception
+            ' A port in use, or settings that are no port, leave the server closed.
+            AssertDebug("TCP Server Listen Error - " & ex.Message)
+            WinsockListen = Nothing
+            Exit Sub
+        End Try
         Try
             Do
                 ' Blocks until a client connects. The Stop in CloseAll makes this throw, which
@@ -237,6 +244,7 @@ Friend Class clsTCPServer
             End SyncLock
             SendLock.ReleaseWriterLock()
         Catch ex As Exception
+            If SendLock.IsWriterLockHeld Then SendLock.ReleaseWriterLock()
             Throw New Exception("TCP Server SendData Error - " & Err.Description)
         End Try
     End Sub

@@ -67,7 +67,9 @@ Friend Class clsUDPListen
         End Get
         Set(ByVal Value As Boolean)
             Try
-                If UDPMultiSocket Is Nothing Then
+                ' The thread is checked, not the socket it makes, so a second open finds the
+                ' thread already started.
+                If threadListener Is Nothing OrElse Not threadListener.IsAlive Then
                     If Value Then
                         Listen()
                         TripPortStateChanged(Me.PortState, Me.PortInfo.PortID)
@@ -211,7 +213,10 @@ Friend Class clsUDPListen
                 AssertDebug("Exiting Listener")
             End Try
         Catch ex As Exception
-
+            ' A port in use or a failed join leaves the port closed.
+            AssertDebug("UDP Listen Open Error - " & ex.Message)
+            If UDPMultiSocket IsNot Nothing Then UDPMultiSocket.Close()
+            UDPMultiSocket = Nothing
         End Try
 
     End Sub
@@ -239,6 +244,7 @@ Friend Class clsUDPListen
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
+            If disposing Then Me.PortOpen = False
         End If
         Me.disposedValue = True
     End Sub

@@ -39,7 +39,9 @@ Friend Class clsUDPSend
         End Get
         Set(ByVal Value As Boolean)
             Try
-                If UDPMultiSocket Is Nothing Then
+                ' The thread is checked, not the socket it makes, so a second open or a close
+                ' right after the open finds the thread already started.
+                If threadSender Is Nothing OrElse Not threadSender.IsAlive Then
                     If Value Then
                         OpenSend()
                         TripPortStateChanged(Me.PortState, Me.PortInfo.PortID)
@@ -58,6 +60,7 @@ Friend Class clsUDPSend
     Private Sub OpenSend()
         Try
             If UDPMultiSocket Is Nothing Then
+                boolAbort = False
                 threadSender = New Threading.Thread(AddressOf SenderThreadEntry)
                 threadSender.Start()
             End If
@@ -80,7 +83,6 @@ Friend Class clsUDPSend
         Dim UDPMultiCastPort As Integer
         Dim recBytes() As Byte = New [Byte](1024) {}
         Dim encodingg As ASCIIEncoding = New ASCIIEncoding()
-        boolAbort = False
 
         UDPMultiCastAddress = IPAddress.Parse(DEFAULTMULTIADDRESS)
         ipEndPoint = New IPEndPoint(UDPMultiCastAddress, DEFAULTMULTIPORT)
@@ -108,16 +110,24 @@ Friend Class clsUDPSend
             End If
         End If
 
-        ' Bound to the same port it sends to.
-        UDPMultiSocket = New Sockets.UdpClient(UDPMultiCastPort)
+        Try
+            ' Bound to the same port it sends to.
+            UDPMultiSocket = New Sockets.UdpClient(UDPMultiCastPort)
 
-        ' Without a third settings field UDPGroupAddress was never set, so the group is joined on
-        ' the default interface.
-        If UDPGroupAddress Is Nothing Then
-            UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress)
-        Else
-            UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress, UDPGroupAddress)
-        End If
+            ' Without a third settings field UDPGroupAddress was never set, so the group is joined on
+            ' the default interface.
+            If UDPGroupAddress Is Nothing Then
+                UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress)
+            Else
+                UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress, UDPGroupAddress)
+            End If
+        Catch ex As Exception
+            ' A port in use or a failed join leaves the port closed.
+            AssertDebug("UDP Send Open Error - " & ex.Message)
+            If UDPMultiSocket IsNot Nothing Then UDPMultiSocket.Close()
+            UDPMultiSocket = Nothing
+            Exit Sub
+        End Try
 
         Try
             AssertDebug("Starting Sending")
@@ -128,10 +138,12 @@ Friend Class clsUDPSend
                     ' for the next pass.
                     SendLock.AcquireWriterLock(100)
                     Try
-                        ' The whole queue goes out in order in one pass and is then emptied.
-                        For Each arrByteMsg In SendList
+                        ' The whole queue goes out in order in one pass. Each message leaves the
+                        ' queue before it is sent, so one that fails is dropped and not sent again.
+                        Do While SendList.Count > 0
+                            arrByteMsg = SendList.Dequeue()
                             UDPMultiSocket.Send(arrByteMsg, arrByteMsg.Length, ipEndPoint)
-                        Next
+                        Loop
                         SendList.Clear()
                     Catch ex As Exception
                         AssertDebug("Problem")
@@ -152,20 +164,21 @@ Friend Class clsUDPSend
     End Sub
 
     ''' <summary>
-    ''' boolAbort is set first so the sender loop ends within one pause. Join then waits for it.
+    ''' boolAbort is set first so the sender loop ends within one pause. Join then waits for it,
+    ''' and the socket is closed after, so one that the thread made late is closed too.
     ''' </summary>
     Private Sub CloseAll()
+        boolAbort = True
+        If Not threadSender Is Nothing Then
+            threadSender.Join()
+            threadSender = Nothing
+        End If
         If UDPMultiSocket IsNot Nothing Then
             Try
-                boolAbort = True
                 UDPMultiSocket.Close()
                 UDPMultiSocket = Nothing
             Catch ex As Exception
             End Try
-        End If
-        If Not threadSender Is Nothing Then
-            threadSender.Join()
-            threadSender = Nothing
         End If
         TripPortStateChanged(Me.PortState, Me.PortInfo.PortID)
     End Sub
@@ -173,6 +186,7 @@ Friend Class clsUDPSend
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
+            If disposing Then Me.PortOpen = False
         End If
         Me.disposedValue = True
     End Sub
@@ -188,6 +202,7 @@ Friend Class clsUDPSend
             SendList.Enqueue(encodingg.GetBytes(strData))
             SendLock.ReleaseWriterLock()
         Catch ex As Exception
+            If SendLock.IsWriterLockHeld Then SendLock.ReleaseWriterLock()
             AssertDebug("Could Not Add to Queue")
         End Try
     End Sub

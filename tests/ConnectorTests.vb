@@ -31,4 +31,19 @@ Public Class ConnectorTests
         Listener.Stop()
     End Sub
 
+    ''' <summary>
+    ''' A port already taken leaves the server closed, and the process running.
+    ''' </summary>
+    <Fact>
+    Public Sub ServerOnAPortInUseReportsClosed()
+        Dim Listener As New TcpListener(IPAddress.Any, 0)
+
+        Listener.Start()
+        Dim Server As New clsTCPServer With {.PortInfo = New clsPortInfo With {.PortSettings = CType(Listener.LocalEndpoint, IPEndPoint).Port.ToString}}
+        Server.PortOpen = True
+        Thread.Sleep(500)
+        Assert.False(Server.PortOpen)
+        Listener.Stop()
+    End Sub
+
 End Class

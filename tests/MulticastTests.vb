@@ -22,6 +22,8 @@ Public Class MulticastTests
 
         Using Raw As New Socket(AddressFamily.InterNetwork, SocketType.Raw, ProtocolType.Udp), Client As New LineClient
             Raw.ReceiveTimeout = 3000
+            ' A message too big for one datagram fails alone and blocks none after it.
+            DataMod.UDPSend.SendData(New String("x"c, 70000))
             Client.Send("LOGIN", "GPI 3 xxxxl", "GPI 7 xlxxx")
             Do Until colSeen.Contains("event gpi 101 hLhhh" & vbCrLf)
                 Dim intRead As Integer = Raw.Receive(arrByte)
@@ -46,6 +48,39 @@ Public Class MulticastTests
             Sender.Send(arrByte, arrByte.Length, "239.192.255.4", 4012)
             Assert.Equal("GPO 7 LLhhL", Client.ReadLine)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' A disposed port frees its UDP port.
+    ''' </summary>
+    <Fact>
+    Public Sub PortsFreeTheirUDPPortWhenDisposed()
+        Dim Sender As New clsUDPSend With {.PortInfo = New clsPortInfo With {.PortSettings = "239.192.255.4,4021,127.0.0.1"}}
+        Dim Listener As New clsUDPListen With {.PortInfo = New clsPortInfo With {.PortSettings = "239.192.255.4,4022,127.0.0.1"}}
+
+        Sender.PortOpen = True
+        Listener.PortOpen = True
+        NodeFixture.WaitFor(Function() Sender.PortOpen AndAlso Listener.PortOpen)
+        Sender.Dispose()
+        Listener.Dispose()
+        Using SendPort As New UdpClient(4021), ListenPort As New UdpClient(4022)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The node's own sender holds 4011, and 127.0.0.1 is no group: both ports stay closed, and the
+    ''' process runs on.
+    ''' </summary>
+    <Fact>
+    Public Sub PortsThatCannotOpenReportClosed()
+        Dim Sender As New clsUDPSend With {.PortInfo = New clsPortInfo With {.PortSettings = "239.192.255.4,4011,127.0.0.1"}}
+        Dim Listener As New clsUDPListen With {.PortInfo = New clsPortInfo With {.PortSettings = "127.0.0.1,4023"}}
+
+        Sender.PortOpen = True
+        Listener.PortOpen = True
+        Thread.Sleep(500)
+        Assert.False(Sender.PortOpen)
+        Assert.False(Listener.PortOpen)
     End Sub
 
 End Class
