@@ -11,6 +11,10 @@ Public Class CommandTests
         NodeFixture.WaitFor(Function() DataMod.colClients.Count = 2)
         First.Dispose()
         NodeFixture.WaitFor(Function() DataMod.colClients.Count = 1)
+        ' A client that connects in the same second after a disconnect gets an ID of its own.
+        Dim Third As New LineClient
+        NodeFixture.WaitFor(Function() DataMod.colClients.Count = 2)
+        Third.Dispose()
         Second.Dispose()
         NodeFixture.WaitFor(Function() DataMod.colClients.Count = 0)
     End Sub
