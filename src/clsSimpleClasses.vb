@@ -395,13 +395,13 @@ Class clsGPIOPort
         Try
 
             If Microsoft.VisualBasic.Len(strState) = 1 And intPin > -1 And intPin < 5 Then
-                Dim getters As String = Nothing
+                Dim strPins As String = Nothing
                 For p As Integer = 0 To 4
 
                     If p = intPin Then
-                        getters = (getters + strState)
+                        strPins = strPins & strState
                     Else
-                        getters = (getters + "x")
+                        strPins = strPins & "x"
                     End If
                 Next
 
@@ -419,7 +419,7 @@ Class clsGPIOPort
                     PulseGPOTimer(intPin).Enabled = True
                     ' The timer is started before the pin is set, so the revert time counts from
                     ' just before the change.
-                    GPO = getters
+                    GPO = strPins
                 Else
                     PulseGPIState(intPin) = strState
                     If PulseGPITimer(intPin) Is Nothing Then
@@ -428,7 +428,7 @@ Class clsGPIOPort
                     End If
                     PulseGPITimer(intPin).Interval = dblDuration
                     PulseGPITimer(intPin).Enabled = True
-                    GPI = getters
+                    GPI = strPins
                 End If
 
             End If
@@ -455,30 +455,30 @@ Class clsGPIOPort
                     Select Case PulseGPIState(i)
 
                         Case "L", "l"
-                            Dim getters As String = Nothing
+                            Dim strPins As String = Nothing
                             For c As Integer = 0 To 4
 
                                 If c = i Then
-                                    getters = (getters + "h")
+                                    strPins = strPins & "h"
                                 Else
-                                    getters = (getters + "x")
+                                    strPins = strPins & "x"
                                 End If
                             Next
 
-                            GPI = getters
+                            GPI = strPins
 
                         Case "H", "h"
-                            Dim getters As String = Nothing
+                            Dim strPins As String = Nothing
                             For c As Integer = 0 To 4
 
                                 If c = i Then
-                                    getters = (getters + "l")
+                                    strPins = strPins & "l"
                                 Else
-                                    getters = (getters + "x")
+                                    strPins = strPins & "x"
                                 End If
                             Next
 
-                            GPI = getters
+                            GPI = strPins
                     End Select
 
                     ' Clearing the state marks this pin's pulse as finished.
@@ -506,30 +506,30 @@ Class clsGPIOPort
                     Select Case PulseGPOState(i)
 
                         Case "L", "l"
-                            Dim getters As String = Nothing
+                            Dim strPins As String = Nothing
                             For c As Integer = 0 To 4
 
                                 If c = i Then
-                                    getters = (getters + "h")
+                                    strPins = strPins & "h"
                                 Else
-                                    getters = (getters + "x")
+                                    strPins = strPins & "x"
                                 End If
                             Next
 
-                            GPO = getters
+                            GPO = strPins
 
                         Case "H", "h"
-                            Dim getters As String = Nothing
+                            Dim strPins As String = Nothing
                             For c As Integer = 0 To 4
 
                                 If c = i Then
-                                    getters = (getters + "l")
+                                    strPins = strPins & "l"
                                 Else
-                                    getters = (getters + "x")
+                                    strPins = strPins & "x"
                                 End If
                             Next
 
-                            GPO = getters
+                            GPO = strPins
                     End Select
 
                     PulseGPOState(i) = Nothing
