@@ -20,9 +20,9 @@ Class clsClientState
     End Property
 
     Private boolHasLoggedIn As Boolean
-    Friend Property [HasLoggedIn]() As Boolean
+    Friend Property HasLoggedIn() As Boolean
         Get
-            [HasLoggedIn] = boolHasLoggedIn
+            HasLoggedIn = boolHasLoggedIn
         End Get
         Set(ByVal Value As Boolean)
             boolHasLoggedIn = Value
@@ -170,8 +170,8 @@ Class clsGenericPort
                 ' called a second time.
                 Dim synchronizer As ISynchronizeInvoke = CType(d.Target, ISynchronizeInvoke)
 
-                If (Not (synchronizer) Is Nothing) Then
-                    If (synchronizer.InvokeRequired) Then
+                If synchronizer IsNot Nothing Then
+                    If synchronizer.InvokeRequired Then
                         syncInvoke = True
                         synchronizer.Invoke(d, args)
                         Continue For
@@ -226,9 +226,7 @@ Class clsGPIOPort
     Friend Property PortName() As String
 
         Get
-            Dim b As String
-            b = strName
-            PortName = b
+            PortName = strName
         End Get
 
         Set(ByVal Value As String)
@@ -325,7 +323,6 @@ Class clsGPIOPort
         Try
 
             Dim GPIOState(4) As String
-            Dim GPIOStateString As String
 
             Dim newState As String
             Dim strGPIO As String
@@ -353,8 +350,8 @@ Class clsGPIOPort
                 If newState.Length - 1 >= Index Then
 
                     'Prevents the value from incorrectly being recorded as "l" or "h"
-                    Dim boolvalue As String = newState.Substring(Index, 1)
-                    Select Case boolvalue
+                    Dim strPin As String = newState.Substring(Index, 1)
+                    Select Case strPin
                         Case "h"
 
                             If (GPIOState(Index) <> "h") Then
@@ -373,9 +370,7 @@ Class clsGPIOPort
 
             Next
 
-            GPIOStateString = String.Join("", GPIOState)
-
-            Return GPIOStateString
+            Return String.Join("", GPIOState)
 
         Catch Exp As Exception
             AssertDebug("clsGPIOPort_SetGPIO Error - " & Exp.Message)
@@ -394,7 +389,7 @@ Class clsGPIOPort
 
         Try
 
-            If Microsoft.VisualBasic.Len(strState) = 1 And intPin > -1 And intPin < 5 Then
+            If Len(strState) = 1 And intPin > -1 And intPin < 5 Then
                 Dim strPins As String = Nothing
                 For p As Integer = 0 To 4
 
