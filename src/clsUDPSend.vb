@@ -81,8 +81,6 @@ Friend Class clsUDPSend
         Dim ipEndPoint As IPEndPoint
         Dim UDPMultiCastAddress As IPAddress
         Dim UDPMultiCastPort As Integer
-        Dim recBytes() As Byte = New [Byte](1024) {}
-        Dim encodingg As ASCIIEncoding = New ASCIIEncoding()
 
         UDPMultiCastAddress = IPAddress.Parse(DEFAULTMULTIADDRESS)
         ipEndPoint = New IPEndPoint(UDPMultiCastAddress, DEFAULTMULTIPORT)
@@ -197,9 +195,8 @@ Friend Class clsUDPSend
     ''' </summary>
     Friend Overrides Sub SendData(ByVal strData As String, Optional ByVal lngSubID As Long = -1)
         Try
-            Dim encodingg As ASCIIEncoding = New ASCIIEncoding()
             SendLock.AcquireWriterLock(100)
-            SendList.Enqueue(encodingg.GetBytes(strData))
+            SendList.Enqueue(Encoding.ASCII.GetBytes(strData))
             SendLock.ReleaseWriterLock()
         Catch ex As Exception
             If SendLock.IsWriterLockHeld Then SendLock.ReleaseWriterLock()
