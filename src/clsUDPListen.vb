@@ -102,7 +102,7 @@ Friend Class clsUDPListen
         Dim intEnd As Integer
         Dim strMsg As String
         Dim intLoop As Integer
-        Dim UDPGroupAddress As IPAddress
+        Dim UDPLocalAddress As IPAddress
         'this is what we receive from - Important
         Dim ipEndPoint As IPEndPoint
         Dim UDPMultiCastAddress As IPAddress
@@ -112,10 +112,10 @@ Friend Class clsUDPListen
         boolAbort = False
 
         UDPMultiCastAddress = IPAddress.Parse(DEFAULTMULTIADDRESS)
-        UDPGroupAddress = IPAddress.Any
+        UDPLocalAddress = IPAddress.Any
         ' Receive overwrites this with the sender of each datagram. It does not filter what is
         ' received.
-        ipEndPoint = New IPEndPoint(UDPGroupAddress, DEFAULTMULTIPORT)
+        ipEndPoint = New IPEndPoint(UDPLocalAddress, DEFAULTMULTIPORT)
 
         UDPMultiCastPort = DEFAULTMULTIPORT
 
@@ -131,13 +131,13 @@ Friend Class clsUDPListen
                         UDPMultiCastAddress = IPAddress.Parse(arrstrSettings(0))
                         UDPMultiCastPort = CInt(arrstrSettings(1))
                         If UBound(arrstrSettings) > 1 Then
-                            UDPGroupAddress = IPAddress.Parse(arrstrSettings(2))
+                            UDPLocalAddress = IPAddress.Parse(arrstrSettings(2))
                         End If
 
-                        ipEndPoint = New IPEndPoint(UDPGroupAddress, UDPMultiCastPort)
+                        ipEndPoint = New IPEndPoint(UDPLocalAddress, UDPMultiCastPort)
                     Catch ex As Exception
                         UDPMultiCastAddress = IPAddress.Parse(DEFAULTMULTIADDRESS)
-                        ipEndPoint = New IPEndPoint(UDPGroupAddress, DEFAULTMULTIPORT)
+                        ipEndPoint = New IPEndPoint(UDPLocalAddress, DEFAULTMULTIPORT)
                         UDPMultiCastPort = DEFAULTMULTIPORT
                     End Try
                 End If
@@ -149,7 +149,7 @@ Friend Class clsUDPListen
             ' Binds to the port on all interfaces, then joins the group on the local address;
             ' IPAddress.Any lets the system choose the interface.
             UDPMultiSocket = New Sockets.UdpClient(UDPMultiCastPort)
-            UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress, UDPGroupAddress)
+            UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress, UDPLocalAddress)
 
             Try
                 AssertDebug("Starting Receiving")

@@ -77,7 +77,7 @@ Friend Class clsUDPSend
 
         Dim arrstrSettings() As String
         Dim arrByteMsg() As Byte
-        Dim UDPGroupAddress As IPAddress
+        Dim UDPLocalAddress As IPAddress
         Dim ipEndPoint As IPEndPoint
         Dim UDPMultiCastAddress As IPAddress
         Dim UDPMultiCastPort As Integer
@@ -95,7 +95,7 @@ Friend Class clsUDPSend
                         UDPMultiCastAddress = IPAddress.Parse(arrstrSettings(0))
                         UDPMultiCastPort = CInt(arrstrSettings(1))
                         If UBound(arrstrSettings) > 1 Then
-                            UDPGroupAddress = IPAddress.Parse(arrstrSettings(2))
+                            UDPLocalAddress = IPAddress.Parse(arrstrSettings(2))
                         End If
 
                         ipEndPoint = New IPEndPoint(UDPMultiCastAddress, UDPMultiCastPort)
@@ -112,12 +112,12 @@ Friend Class clsUDPSend
             ' Bound to the same port it sends to.
             UDPMultiSocket = New Sockets.UdpClient(UDPMultiCastPort)
 
-            ' Without a third settings field UDPGroupAddress was never set, so the group is joined on
+            ' Without a third settings field UDPLocalAddress was never set, so the group is joined on
             ' the default interface.
-            If UDPGroupAddress Is Nothing Then
+            If UDPLocalAddress Is Nothing Then
                 UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress)
             Else
-                UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress, UDPGroupAddress)
+                UDPMultiSocket.JoinMulticastGroup(UDPMultiCastAddress, UDPLocalAddress)
             End If
         Catch ex As Exception
             ' A port in use or a failed join leaves the port closed.
