@@ -61,10 +61,10 @@ Module DataMod
         LocalMultiIP = StoreData.LocalMulticastIP & ""
         If LocalMultiIP <> String.Empty AndAlso LocalMultiIP <> "0.0.0.0" Then
             UDPSend = New clsUDPSend
-            UDPSend.PortInfo = New clsPortInfo With {.PortType = clsPortInfo.enumPortType.enmUDPClient, .PortSettings = "239.192.255.4,4011," & LocalMultiIP}
+            UDPSend.PortInfo = New clsPortInfo With {.PortType = clsPortInfo.enumPortType.enmUDPClient, .PortSettings = clsUDPSend.DEFAULTMULTIADDRESS & "," & clsUDPSend.DEFAULTMULTIPORT & "," & LocalMultiIP}
             UDPSend.PortOpen = True
             UDPListen = New clsUDPListen
-            UDPListen.PortInfo = New clsPortInfo With {.PortType = clsPortInfo.enumPortType.enmUDPServer, .PortSettings = "239.192.255.4,4012," & LocalMultiIP}
+            UDPListen.PortInfo = New clsPortInfo With {.PortType = clsPortInfo.enumPortType.enmUDPServer, .PortSettings = clsUDPListen.DEFAULTMULTIADDRESS & "," & clsUDPListen.DEFAULTMULTIPORT & "," & LocalMultiIP}
             UDPListen.strEOM = vbCrLf
             UDPListen.ReceivedDataCallback = AddressOf MulticastReceivedData
             UDPListen.PortOpen = True

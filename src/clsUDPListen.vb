@@ -47,8 +47,8 @@ Friend Class clsUDPListen
             prvtSocketID = CLng(Value)
         End Set
     End Property
-    Const DEFAULTMULTIPORT As Integer = 4012
-    Const DEFAULTMULTIADDRESS As String = "239.192.255.4"
+    Friend Const DEFAULTMULTIPORT As Integer = 4012
+    Friend Const DEFAULTMULTIADDRESS As String = "239.192.255.4"
     Friend Property strEOM() As String
         Get
             Return prvtEOM

@@ -26,8 +26,8 @@ Friend Class clsUDPSend
     ''' <summary>
     ''' The default port differs from the listener's 4012.
     ''' </summary>
-    Const DEFAULTMULTIPORT As Integer = 4011
-    Const DEFAULTMULTIADDRESS As String = "239.192.255.4"
+    Friend Const DEFAULTMULTIPORT As Integer = 4011
+    Friend Const DEFAULTMULTIADDRESS As String = "239.192.255.4"
 
     Friend Overrides Property PortOpen() As Boolean
         Get
