@@ -142,7 +142,6 @@ Friend Class clsUDPSend
                             arrByteMsg = SendList.Dequeue()
                             UDPMultiSocket.Send(arrByteMsg, arrByteMsg.Length, ipEndPoint)
                         Loop
-                        SendList.Clear()
                     Catch ex As Exception
                         AssertDebug("Problem")
                         strToSend = Nothing
